@@ -88,11 +88,11 @@ Public Class ControlDatos
             If (sentencia.IndexOf("use ", StringComparison.CurrentCultureIgnoreCase) >= 0) Then
                 If (sentencia.IndexOf("FENVOVEL_Web", StringComparison.CurrentCultureIgnoreCase) >= 0) Then
                     If sentencia.IndexOf("[", 0, sentencia.IndexOf("FENVOVEL_Web", StringComparison.CurrentCultureIgnoreCase)) >= 0 Then
-                        ' +9 also removes the closing bracket. For "use [FENVOVEL_Web]", 5 + 9 - 0 =
-                        ' 14 characters, the whole text.
-                        sentencia = sentencia.Remove(sentencia.IndexOf("use ", StringComparison.CurrentCultureIgnoreCase), sentencia.LastIndexOf("FENVOVEL_Web", StringComparison.CurrentCultureIgnoreCase) + 9 - sentencia.IndexOf("use ", StringComparison.CurrentCultureIgnoreCase))
+                        ' +13 also removes the closing bracket. For "use [FENVOVEL_Web]", 5 + 13 - 0 =
+                        ' 18 characters, the whole text.
+                        sentencia = sentencia.Remove(sentencia.IndexOf("use ", StringComparison.CurrentCultureIgnoreCase), sentencia.LastIndexOf("FENVOVEL_Web", StringComparison.CurrentCultureIgnoreCase) + 13 - sentencia.IndexOf("use ", StringComparison.CurrentCultureIgnoreCase))
                     Else
-                        sentencia = sentencia.Remove(sentencia.IndexOf("use ", StringComparison.CurrentCultureIgnoreCase), sentencia.LastIndexOf("FENVOVEL_Web", StringComparison.CurrentCultureIgnoreCase) + 8 - sentencia.IndexOf("use ", StringComparison.CurrentCultureIgnoreCase))
+                        sentencia = sentencia.Remove(sentencia.IndexOf("use ", StringComparison.CurrentCultureIgnoreCase), sentencia.LastIndexOf("FENVOVEL_Web", StringComparison.CurrentCultureIgnoreCase) + 12 - sentencia.IndexOf("use ", StringComparison.CurrentCultureIgnoreCase))
                     End If
                 End If
 

@@ -119,11 +119,11 @@ Public Class Form1
                             a_str_dirScripts = a_str_comandoRar & " -y  x " & My.Computer.FileSystem.GetFiles(a_str_pathScripts)(0) & "   " & a_str_pathScripts & "\ *.*"
                             Util.s_ejecutarProceso(a_str_dirScripts)
 
-                            For Each dir As String In My.Computer.FileSystem.GetDirectories(a_str_pathScripts)
-                                If a_str_versionAnterior.Split(".")(2).ToLower = dir.Split(".")(1).ToLower And a_str_versionAnterior.Split(".")(3).ToLower = dir.Split(".")(2).ToLower And a_str_versionAnterior.Split(".")(1).ToLower = dir.Split("\")(dir.Split("\").Length - 1).Split(".")(0).Substring(1, 1).ToLower Then
+                            For Each dir As String In My.Computer.FileSystem.GetDirectories(a_str_pathScripts).OrderBy(Function(d) d)
+                                If a_str_versionAnterior.Split(".")(2).ToLower = dir.Split(".")(1).ToLower And a_str_versionAnterior.Split(".")(3).ToLower = dir.Split(".")(2).ToLower And a_str_versionAnterior.Split(".")(1).ToLower = IO.Path.GetFileName(dir).Split(".")(0).Substring(1, 1).ToLower Then
                                     a_int_contador += 1
                                 ElseIf a_int_contador > 0 Then
-                                    lbl.Text = "Actualización Versión: " & dir.Substring(dir.LastIndexOf("\") + 1, (dir.Length - (dir.LastIndexOf("\") + 1)))
+                                    lbl.Text = "Actualización Versión: " & IO.Path.GetFileName(dir)
                                     ProgressBar1.Increment(a_int_secDetener)
                                     Me.Refresh()
 

@@ -159,8 +159,7 @@ Public Class Util
         Dim l_arr_archivos = Directory.GetFiles(p_str_pathFisico + "\bin\")
         For i As Integer = 0 To l_arr_archivos.Length - 1
             Dim archivos = l_arr_archivos(i)
-            ' The file name is the segment after the last "\".
-            If archivos.Split("\")(archivos.Split("\").Length - 1).ToLower.StartsWith("app_web_") Then
+            If IO.Path.GetFileName(archivos).ToLower.StartsWith("app_web_") Then
                 Try
                     File.Delete(archivos)
                 Catch ex As Exception

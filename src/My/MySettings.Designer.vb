@@ -44,3 +44,19 @@ Namespace My
         End Property
     End Class
 End Namespace
+
+Namespace My
+    
+    ''' <summary>
+    ''' Gives My.Settings, the shared instance of MySettings.
+    ''' </summary>
+    <Global.Microsoft.VisualBasic.HideModuleNameAttribute()>  _
+    Friend Module MySettingsProperty
+        
+        Friend ReadOnly Property Settings() As Global.Actualizador_FENVOVEL.My.MySettings
+            Get
+                Return Global.Actualizador_FENVOVEL.My.MySettings.Default
+            End Get
+        End Property
+    End Module
+End Namespace
