@@ -143,6 +143,7 @@ Public Class Entorno
 
     Public Sub Dispose() Implements IDisposable.Dispose
         m_prc_sql.Kill()
+        Directory.Delete(Raiz, True)
     End Sub
 End Class
 
