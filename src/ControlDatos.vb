@@ -73,6 +73,7 @@ Public Class ControlDatos
         Dim l_lineas As String = ""
 
         l_lineas &= l_objReader.ReadToEnd()
+        l_objReader.Close()
 
 
         ' GO splits batches only when it stands alone between CRLFs. A GO with trailing spaces, on
@@ -147,38 +148,38 @@ Public Class ControlDatos
         Try
 
             'Obtenemos la conexión a la BD
-            Dim l_DbConnection As DbConnection = l_db_Database.CreateConnection
-            ' Validamos el estado de la conexión
+            Using l_DbConnection As DbConnection = l_db_Database.CreateConnection
+                ' Validamos el estado de la conexión
 
-            If l_DbConnection.State = ConnectionState.Closed Then
-                l_DbConnection.Open()
+                If l_DbConnection.State = ConnectionState.Closed Then
+                    l_DbConnection.Open()
 
-            End If
-            ' Creamos un comando de la BD
-            Dim l_cmd_Comando As SqlCommand = l_DbConnection.CreateCommand
+                End If
+                ' Creamos un comando de la BD
+                Dim l_cmd_Comando As SqlCommand = l_DbConnection.CreateCommand
 
-            ' "hh" is the 12-hour clock, so 09:30 and 21:30 give the same name on one day, and
-            ' INIT overwrites the earlier backup.
-            str_nombre = l_cmd_Comando.Connection.Database & Now.ToString("yyyyMMdd-hhmm") & ".bak"
+                ' "HH" is the 24-hour clock, so 09:30 and 21:30 give different names on one day.
+                str_nombre = l_cmd_Comando.Connection.Database & Now.ToString("yyyyMMdd-HHmm") & ".bak"
 
 
-            ' A database name cannot be a parameter, so it is bracket-quoted with "]" doubled. The
-            ' path refers to the SQL Server machine.
-            l_cmd_Comando.CommandText = "BACKUP DATABASE [" & l_cmd_Comando.Connection.Database.Replace("]", "]]") & "] TO DISK=@ruta WITH NOFORMAT, INIT,  NAME = @nombre, NOSKIP, NOREWIND, NOUNLOAD,  STATS = 10 "
-            l_cmd_Comando.Parameters.AddWithValue("@ruta", p_str_ruta & "\" & str_nombre)
-            l_cmd_Comando.Parameters.AddWithValue("@nombre", l_cmd_Comando.Connection.Database)
+                ' A database name cannot be a parameter, so it is bracket-quoted with "]" doubled. The
+                ' path refers to the SQL Server machine.
+                l_cmd_Comando.CommandText = "BACKUP DATABASE [" & l_cmd_Comando.Connection.Database.Replace("]", "]]") & "] TO DISK=@ruta WITH NOFORMAT, INIT,  NAME = @nombre, NOSKIP, NOREWIND, NOUNLOAD,  STATS = 10 "
+                l_cmd_Comando.Parameters.AddWithValue("@ruta", p_str_ruta & "\" & str_nombre)
+                l_cmd_Comando.Parameters.AddWithValue("@nombre", l_cmd_Comando.Connection.Database)
 
-            l_cmd_Comando.CommandType = CommandType.Text
-            ' 12400 seconds is about 3.4 hours, which leaves room for large databases.
-            l_cmd_Comando.CommandTimeout = 12400
-            'Ejecutamos la consulta 
-            l_cmd_Comando.ExecuteNonQuery()
+                l_cmd_Comando.CommandType = CommandType.Text
+                ' 12400 seconds is about 3.4 hours, which leaves room for large databases.
+                l_cmd_Comando.CommandTimeout = 12400
+                'Ejecutamos la consulta 
+                l_cmd_Comando.ExecuteNonQuery()
 
-            ' Validamos el estado de la conexión
-            If l_DbConnection.State = ConnectionState.Open Then
-                l_DbConnection.Close()
+                ' Validamos el estado de la conexión
+                If l_DbConnection.State = ConnectionState.Open Then
+                    l_DbConnection.Close()
 
-            End If
+                End If
+            End Using
         Catch ex As Exception
             ' Throw ex restarts the stack trace at this line.
             Throw ex

@@ -45,6 +45,7 @@ Public Class Form1
 
         Dim a_str_pathV As String = Util.f_str_asegurartextoCombobox(cmb_PathV, m_iis, True)
         Dim a_str_gp As String = txtGrupoApps.Text
+        Dim a_bol_grupoDetenido As Boolean = False
 
         Try
             If a_str_pathV <> "" And a_str_gp <> "" Then
@@ -69,6 +70,7 @@ Public Class Form1
                         ' The pool is stopped only after the connection validates, so nothing
                         ' changes on the server before that.
                         m_iis.s_detenerGrupoAplicaciones(a_str_gp)
+                        a_bol_grupoDetenido = True
                         ProgressBar1.Increment(5)
                         lbl.Text = "Grupo de aplicaciones detenido"
 
@@ -88,7 +90,7 @@ Public Class Form1
 
                             'Copiamos el nuevo paquete sobre el sitio
                             Me.Refresh()
-                            Util.f_str_copiarDirectorio(a_str_pathOrigen, pathFisicoWeb)
+                            a_str_exito &= Util.f_str_copiarDirectorio(a_str_pathOrigen, pathFisicoWeb)
                             ProgressBar1.Increment(10)
                             lbl.Text = "Directorios actualizados"
                             Me.Refresh()
@@ -149,6 +151,7 @@ Public Class Form1
 
                         'V. Iniciamos el sitio al que le cambiamos la versión
                         m_iis.s_iniciarGrupoAplicaciones(a_str_gp)
+                        a_bol_grupoDetenido = False
                         lbl.Text = "Sitio iniciado nuevamente"
                         MsgBox("Actualización Terminada. Por favor revise el archivo log.txt que se generó.", MsgBoxStyle.OkOnly)
                         ' The success text and backup path are logged only when nothing was
@@ -172,7 +175,8 @@ Public Class Form1
             End If
 
         Catch ex As Exception
-            ' This only reports the error. A failure after the pool was stopped leaves it stopped.
+            ' A failure after the pool was stopped starts it again before the error is reported.
+            If a_bol_grupoDetenido Then m_iis.s_iniciarGrupoAplicaciones(a_str_gp)
             MsgBox("Ocurrió una excepción no controlada. Enviar este mensaje a QUAVAVAN: " & ex.ToString)
         End Try
 
@@ -216,10 +220,12 @@ Public Class Form1
         Try
             ' The DirectoryEntry binds only when enumerated. Touching one child throws when the
             ' IIS 6 metabase is unreachable, so the WMI check runs next.
-            Dim iis As DirectoryEntry = New DirectoryEntry("IIS://localhost/W3SVC")
-            For Each child As DirectoryEntry In iis.Children
-                Exit For
-            Next
+            Using iis As DirectoryEntry = New DirectoryEntry("IIS://localhost/W3SVC")
+                For Each child As DirectoryEntry In iis.Children
+                    child.Dispose()
+                    Exit For
+                Next
+            End Using
             m_iis = New IISVersion6
         Catch iis6 As Exception
             Try

@@ -224,14 +224,14 @@ Public Class Util
         Dim l_str_spathExtraccion As String = ""
         f_str_backupActual = ""
         Dim l_str_rar As String = New System.IO.DirectoryInfo("Rar.exe").FullName
-        l_str_spathExtraccion = My.Application.Info.DirectoryPath & "\backup" & Now.ToString("yyyyMMdd-hhmm")
+        l_str_spathExtraccion = My.Application.Info.DirectoryPath & "\backup" & Now.ToString("yyyyMMdd-HHmm")
         If l_str_spathExtraccion <> "" Then
             If Not System.IO.Directory.Exists(l_str_spathExtraccion) Then System.IO.Directory.CreateDirectory(l_str_spathExtraccion)
             ' se agrago -ep1 para sacar la carpeta base
 
             'AQUÍ SE HACE EL BACKUP
             'For FENVOVEL 4.1.1.76 and another versions
-            f_str_backupActual = l_str_rar & IIf(p_bol_backupSYS, a_str_carpetasNoSYS, "") & " -y a  -ep1 """ + l_str_spathExtraccion + "\backup" + Now.ToString("yyyyMMdd-hhmm") + """ """ & p_str_sitioActual & """"
+            f_str_backupActual = l_str_rar & IIf(p_bol_backupSYS, a_str_carpetasNoSYS, "") & " -y a  -ep1 """ + l_str_spathExtraccion + "\backup" + Now.ToString("yyyyMMdd-HHmm") + """ """ & p_str_sitioActual & """"
             ' Runs synchronously, so the database backup starts only after the file archive
             ' ends. A launch failure skips the database backup.
             s_ejecutarProceso(f_str_backupActual)

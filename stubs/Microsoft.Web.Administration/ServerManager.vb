@@ -8,6 +8,7 @@ Imports System.Linq
 Imports System.Xml.Linq
 
 Public Class ServerManager
+    Implements IDisposable
     Private ReadOnly m_str_archivo As String = Path.Combine(Environment.GetEnvironmentVariable("windir"), "System32", "inetsrv", "config", "applicationHost.config")
     Private ReadOnly m_xml_config As XDocument = XDocument.Load(m_str_archivo)
 
@@ -25,6 +26,10 @@ Public Class ServerManager
 
     Friend Sub Guardar()
         m_xml_config.Save(m_str_archivo)
+    End Sub
+
+    ''' <summary>The configuration is read whole when the manager is made, so nothing stays open.</summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
     End Sub
 End Class
 

@@ -89,6 +89,31 @@ Public Class ActualizacionTests
     End Sub
 
     <Fact>
+    Public Sub UnFalloTrasDetenerElGrupoLoIniciaDeNuevo()
+        Entorno.CrearBaseFenvovel("fallida_bd", "4.1.10.40")
+        Entorno.CrearAplicacion("fallida", "fallida_bd")
+        ' Without Rar.exe the site's backup fails after the pool was stopped.
+        File.Delete(Path.Combine(CrearPaquete("fallida", True), "Rar.exe"))
+
+        Assert.StartsWith("Ocurrió una excepción no controlada.", Actualizar("/fallida").Single())
+        Assert.Equal("Started", Entorno.EstadoGrupo("FallidaPool"))
+    End Sub
+
+    <Fact>
+    Public Sub SinExtraeBatElLogNoDiceExito()
+        Entorno.CrearBaseFenvovel("sinextrae_bd", "4.1.10.40")
+        Directory.CreateDirectory(Path.Combine(Entorno.CrearAplicacion("sinextrae", "sinextrae_bd"), "bin"))
+        Dim l_str_paquete = CrearPaquete("sinextrae", True)
+        File.Delete(Path.Combine(l_str_paquete, "extrae.bat"))
+
+        Dim l_lst_mensajes = Actualizar("/sinextrae")
+
+        Assert.StartsWith("error al copiar los directorio: ", l_lst_mensajes(0))
+        Assert.Equal(TERMINADA, l_lst_mensajes.Last())
+        Assert.Equal("error", File.ReadAllText(Path.Combine(l_str_paquete, "log.txt")))
+    End Sub
+
+    <Fact>
     Public Sub SinGrupoNoTocaElGrupoNiEscribeElLog()
         Entorno.CrearBaseFenvovel("sinpool_bd", "4.1.10.40")
         Entorno.CrearAplicacion("sinpool", "sinpool_bd")

@@ -32,6 +32,8 @@ Public Class Entorno
                         <add name="CompletaPool"/>
                         <add name="SinrarPool"/>
                         <add name="SinpoolPool"/>
+                        <add name="FallidaPool"/>
+                        <add name="SinextraePool"/>
                     </applicationPools>
                     <sites>
                         <site name="Default Web Site" id="1">
@@ -40,6 +42,8 @@ Public Class Entorno
                             <application path="/completa" applicationPool="CompletaPool"/>
                             <application path="/sinrar" applicationPool="SinrarPool"/>
                             <application path="/sinpool" applicationPool="SinpoolPool"/>
+                            <application path="/fallida" applicationPool="FallidaPool"/>
+                            <application path="/sinextrae" applicationPool="SinextraePool"/>
                         </site>
                         <site name="Intranet" id="2">
                             <application path="/" applicationPool="DefaultAppPool"/>

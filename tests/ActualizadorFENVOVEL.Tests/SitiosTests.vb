@@ -17,7 +17,7 @@ Public Class SitiosTests
             l_cmb_sitios.SelectedIndex = 1
             Assert.Equal({"/"}, Entorno.Control(Of ComboBox)(l_frm, "cmb_PathV").Items.Cast(Of String)())
             l_cmb_sitios.SelectedIndex = 0
-            Assert.Equal({"/", "/fenvovel", "/completa", "/sinrar", "/sinpool"}, Entorno.Control(Of ComboBox)(l_frm, "cmb_PathV").Items.Cast(Of String)())
+            Assert.Equal({"/", "/fenvovel", "/completa", "/sinrar", "/sinpool", "/fallida", "/sinextrae"}, Entorno.Control(Of ComboBox)(l_frm, "cmb_PathV").Items.Cast(Of String)())
         End Using
     End Sub
 
