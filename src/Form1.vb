@@ -34,14 +34,12 @@ Public Class Form1
 
         Dim a_str_versionAnterior As String = ""
         Dim a_str_backupWeb As String = ""
-        Dim a_str_BackupBD As String = ""
         Dim a_str_exito As String = ""
-        Dim a_str_backupCompleto As String = ""
         ' The path resolves against the current working directory, not the executable's folder.
         Dim a_str_comandoRar As String = (New IO.DirectoryInfo("Rar.exe").FullName)
         Dim a_int_contador As Integer = 0
-        Dim a_int_aumentar As Integer
-        Dim a_str_dirScripts As String = ""
+        Dim a_int_carpetasScripts As Integer
+        Dim a_str_comandoScripts As String = ""
 
         Dim a_str_pathV As String = Util.f_str_asegurartextoCombobox(cmb_PathV, m_iis, True)
         Dim a_str_gp As String = txtGrupoApps.Text
@@ -66,7 +64,7 @@ Public Class Form1
                     If ControlDatos.f_bol_ValidarConexion(a_str_configDB) Then
 
                         'I. Detenemos el sitio al que le vamos a cambiar la versión
-                        Dim a_int_secDetener As Integer = 80
+                        Dim a_int_incremento As Integer = 80
                         ' The pool is stopped only after the connection validates, so nothing
                         ' changes on the server before that.
                         m_iis.s_detenerGrupoAplicaciones(a_str_gp)
@@ -97,12 +95,12 @@ Public Class Form1
 
                             ' Folders are counted before the scripts rar is extracted, so the step
                             ' size covers only folders that already existed.
-                            a_int_aumentar = My.Computer.FileSystem.GetDirectories(a_str_pathScripts).Count
-                            If a_int_aumentar > 0 Then
+                            a_int_carpetasScripts = My.Computer.FileSystem.GetDirectories(a_str_pathScripts).Count
+                            If a_int_carpetasScripts > 0 Then
                                 ' VB "/" divides as Double and rounds on assignment to Integer.
                                 ' For example, 3 folders gives 26.67, which becomes 27. The step
                                 ' stays 80 when there is no package.
-                                a_int_secDetener = 80 / a_int_aumentar
+                                a_int_incremento = 80 / a_int_carpetasScripts
                             End If
 
                         Else
@@ -118,15 +116,15 @@ Public Class Form1
                             '------------------------------------------
                             'IV.componemos los comandos de descompresión del paquete de actualización de la BD
                             '------------------------------------------
-                            a_str_dirScripts = a_str_comandoRar & " -y  x " & My.Computer.FileSystem.GetFiles(a_str_pathScripts)(0) & "   " & a_str_pathScripts & "\ *.*"
-                            Util.s_ejecutarProceso(a_str_dirScripts)
+                            a_str_comandoScripts = a_str_comandoRar & " -y  x " & My.Computer.FileSystem.GetFiles(a_str_pathScripts)(0) & "   " & a_str_pathScripts & "\ *.*"
+                            Util.s_ejecutarProceso(a_str_comandoScripts)
 
                             For Each dir As String In My.Computer.FileSystem.GetDirectories(a_str_pathScripts).OrderBy(Function(d) d)
                                 If a_str_versionAnterior.Split(".")(2).ToLower = dir.Split(".")(1).ToLower And a_str_versionAnterior.Split(".")(3).ToLower = dir.Split(".")(2).ToLower And a_str_versionAnterior.Split(".")(1).ToLower = IO.Path.GetFileName(dir).Split(".")(0).Substring(1, 1).ToLower Then
                                     a_int_contador += 1
                                 ElseIf a_int_contador > 0 Then
                                     lbl.Text = "Actualización Versión: " & IO.Path.GetFileName(dir)
-                                    ProgressBar1.Increment(a_int_secDetener)
+                                    ProgressBar1.Increment(a_int_incremento)
                                     Me.Refresh()
 
                                     'Iteramos sobre cada script de bd
@@ -211,8 +209,8 @@ Public Class Form1
         ' Clearing the list keeps paths from a previously selected site out of it.
         cmb_PathV.Items.Clear()
         Dim a_dtt_dirs As DataTable = m_iis.f_dtt_obtenerDirectorios(p_sitio)
-        For Each a_drr_columnas As DataRow In a_dtt_dirs.Rows
-            cmb_PathV.Items.Add(a_drr_columnas("DIR"))
+        For Each a_drr_fila As DataRow In a_dtt_dirs.Rows
+            cmb_PathV.Items.Add(a_drr_fila("DIR"))
         Next
     End Sub
 
