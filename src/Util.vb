@@ -28,31 +28,31 @@ Public Class Util
     ''' </summary>
     Public Shared Function f_str_cadenaAusar(ByVal p_str_cadena As String) As String
 
-        Dim l_str_resp, l_str_pws, l_str_log, l_str_y, l_str_p As String
-        l_str_y = ""
-        l_str_pws = ""
-        l_str_log = ""
-        l_str_p = ""
+        Dim l_str_resp, l_str_clave, l_str_catalogo, l_str_servidor, l_str_usuario As String
+        l_str_servidor = ""
+        l_str_clave = ""
+        l_str_catalogo = ""
+        l_str_usuario = ""
         l_str_resp = ""
-        Dim p_str_cadenaMin = p_str_cadena.ToLower
+        Dim l_str_cadenaMin = p_str_cadena.ToLower
         ' Start is the index just past "log=" (+4). Length is the index of the next ";" minus
         ' that start. Both strings have the same length, so indexes found in the lowercase
         ' copy are valid in the original.
-        If p_str_cadenaMin.Contains("log=") Then l_str_log = p_str_cadena.Substring(p_str_cadenaMin.IndexOf("log=") + 4, p_str_cadena.IndexOf(";", p_str_cadenaMin.IndexOf("log=")) - (p_str_cadenaMin.IndexOf("log=") + 4))
-        If p_str_cadenaMin.Contains("source=") Then l_str_y = p_str_cadena.Substring(p_str_cadenaMin.IndexOf("source=") + 7, p_str_cadena.IndexOf(";", p_str_cadenaMin.IndexOf("source=") + 7) - (p_str_cadenaMin.IndexOf("source=") + 7))
+        If l_str_cadenaMin.Contains("log=") Then l_str_catalogo = p_str_cadena.Substring(l_str_cadenaMin.IndexOf("log=") + 4, p_str_cadena.IndexOf(";", l_str_cadenaMin.IndexOf("log=")) - (l_str_cadenaMin.IndexOf("log=") + 4))
+        If l_str_cadenaMin.Contains("source=") Then l_str_servidor = p_str_cadena.Substring(l_str_cadenaMin.IndexOf("source=") + 7, p_str_cadena.IndexOf(";", l_str_cadenaMin.IndexOf("source=") + 7) - (l_str_cadenaMin.IndexOf("source=") + 7))
 
         ' "integrated" anywhere in the string selects Windows authentication, and any user id
         ' or pwd is dropped.
-        If p_str_cadenaMin.Contains("integrated") Then
-            l_str_resp = "Data Source=" + l_str_y & ";Initial Catalog=" + l_str_log + "; Integrated Security = true"
+        If l_str_cadenaMin.Contains("integrated") Then
+            l_str_resp = "Data Source=" + l_str_servidor & ";Initial Catalog=" + l_str_catalogo + "; Integrated Security = true"
         Else
 
-            If p_str_cadenaMin.Contains("pwd=") Then l_str_pws = p_str_cadena.Substring(p_str_cadenaMin.IndexOf("pwd=") + 4, p_str_cadena.IndexOf(";", p_str_cadenaMin.IndexOf("pwd=")) - (p_str_cadenaMin.IndexOf("pwd=") + 4))
-            If p_str_cadenaMin.Contains("id=") Then l_str_p = p_str_cadena.Substring(p_str_cadenaMin.IndexOf("id=") + 3, p_str_cadena.IndexOf(";", p_str_cadenaMin.IndexOf("id=")) - (p_str_cadenaMin.IndexOf("id=") + 3))
-            l_str_resp = "Data Source=" + l_str_y & ";" _
-            & "user id=" + l_str_p & ";" _
-            & "pwd=" + l_str_pws & ";" _
-            & "initial catalog=" + l_str_log & ";"
+            If l_str_cadenaMin.Contains("pwd=") Then l_str_clave = p_str_cadena.Substring(l_str_cadenaMin.IndexOf("pwd=") + 4, p_str_cadena.IndexOf(";", l_str_cadenaMin.IndexOf("pwd=")) - (l_str_cadenaMin.IndexOf("pwd=") + 4))
+            If l_str_cadenaMin.Contains("id=") Then l_str_usuario = p_str_cadena.Substring(l_str_cadenaMin.IndexOf("id=") + 3, p_str_cadena.IndexOf(";", l_str_cadenaMin.IndexOf("id=")) - (l_str_cadenaMin.IndexOf("id=") + 3))
+            l_str_resp = "Data Source=" + l_str_servidor & ";" _
+            & "user id=" + l_str_usuario & ";" _
+            & "pwd=" + l_str_clave & ";" _
+            & "initial catalog=" + l_str_catalogo & ";"
 
         End If
         Return l_str_resp
@@ -158,12 +158,12 @@ Public Class Util
     Public Shared Sub s_eliminarDLLsAppWeb(ByVal p_str_pathFisico As String)
         Dim l_arr_archivos = Directory.GetFiles(p_str_pathFisico + "\bin\")
         For i As Integer = 0 To l_arr_archivos.Length - 1
-            Dim archivos = l_arr_archivos(i)
-            If IO.Path.GetFileName(archivos).ToLower.StartsWith("app_web_") Then
+            Dim archivo = l_arr_archivos(i)
+            If IO.Path.GetFileName(archivo).ToLower.StartsWith("app_web_") Then
                 Try
-                    File.Delete(archivos)
+                    File.Delete(archivo)
                 Catch ex As Exception
-                    If MsgBox("error al eliminar archivo " + archivos + "de la versión anterior: " + ex.ToString + " Continuar?", MsgBoxStyle.YesNo) = MsgBoxResult.No Then
+                    If MsgBox("error al eliminar archivo " + archivo + "de la versión anterior: " + ex.ToString + " Continuar?", MsgBoxStyle.YesNo) = MsgBoxResult.No Then
                         Exit Sub
                     End If
                 End Try
@@ -207,11 +207,10 @@ Public Class Util
     ''' command text.
     ''' </summary>
     Public Shared Sub s_ejecutarProceso(ByVal p_str_instruccion As String)
-        Dim l_int_resultado As Integer = 0
         Try
-            l_int_resultado = Shell(p_str_instruccion, AppWinStyle.MinimizedNoFocus, True)
-        Catch ex2 As Exception
-            Throw New Exception("Fallo al ejecutar: [[ " & p_str_instruccion & " ]]:" & ex2.Message)
+            Shell(p_str_instruccion, AppWinStyle.MinimizedNoFocus, True)
+        Catch ex As Exception
+            Throw New Exception("Fallo al ejecutar: [[ " & p_str_instruccion & " ]]:" & ex.Message)
         End Try
     End Sub
 
@@ -221,17 +220,17 @@ Public Class Util
     ''' </summary>
     Public Shared Function f_str_backupActual(ByVal p_str_sitioActual As String, ByVal p_str_conexion As String, ByVal p_bol_backupSYS As Boolean, ByVal p_bol_backupBD As Boolean) As String
 
-        Dim l_str_spathExtraccion As String = ""
+        Dim l_str_pathBackup As String = ""
         f_str_backupActual = ""
         Dim l_str_rar As String = New System.IO.DirectoryInfo("Rar.exe").FullName
-        l_str_spathExtraccion = My.Application.Info.DirectoryPath & "\backup" & Now.ToString("yyyyMMdd-HHmm")
-        If l_str_spathExtraccion <> "" Then
-            If Not System.IO.Directory.Exists(l_str_spathExtraccion) Then System.IO.Directory.CreateDirectory(l_str_spathExtraccion)
+        l_str_pathBackup = My.Application.Info.DirectoryPath & "\backup" & Now.ToString("yyyyMMdd-HHmm")
+        If l_str_pathBackup <> "" Then
+            If Not System.IO.Directory.Exists(l_str_pathBackup) Then System.IO.Directory.CreateDirectory(l_str_pathBackup)
             ' se agrago -ep1 para sacar la carpeta base
 
             'AQUÍ SE HACE EL BACKUP
             'For FENVOVEL 4.1.1.76 and another versions
-            f_str_backupActual = l_str_rar & IIf(p_bol_backupSYS, a_str_carpetasNoSYS, "") & " -y a  -ep1 """ + l_str_spathExtraccion + "\backup" + Now.ToString("yyyyMMdd-HHmm") + """ """ & p_str_sitioActual & """"
+            f_str_backupActual = l_str_rar & IIf(p_bol_backupSYS, a_str_carpetasNoSYS, "") & " -y a  -ep1 """ + l_str_pathBackup + "\backup" + Now.ToString("yyyyMMdd-HHmm") + """ """ & p_str_sitioActual & """"
             ' Runs synchronously, so the database backup starts only after the file archive
             ' ends. A launch failure skips the database backup.
             s_ejecutarProceso(f_str_backupActual)
@@ -240,10 +239,10 @@ Public Class Util
             If p_bol_backupBD Then
                 ' The database backup goes into the same timestamped folder as the file
                 ' archive.
-                ControlDatos.s_backupActualSQL(l_str_spathExtraccion, p_str_conexion)
+                ControlDatos.s_backupActualSQL(l_str_pathBackup, p_str_conexion)
             End If
         End If
-        Return l_str_spathExtraccion
+        Return l_str_pathBackup
     End Function
 
 
