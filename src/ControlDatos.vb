@@ -15,7 +15,6 @@ Public Class ControlDatos
         'Database las asigna serán la Conexión a la BD que se esta utilizando actualmente
         Dim l_DbConnection As DbConnection
         Dim l_DbProviderFactory As DbProviderFactory
-        Dim str_mensajeError As String = ""
 
         ' Creamos el proveeder de factoria para crear la conexion
         l_DbProviderFactory = DbProviderFactories.GetFactory("System.Data.SqlClient")
@@ -37,7 +36,6 @@ Public Class ControlDatos
             Return True
 
         Catch ex As Exception
-            str_mensajeError = ex.Message
             Return False
         End Try
 
@@ -56,7 +54,7 @@ Public Class ControlDatos
                 Dim l_ConnectionStringSettings As ConnectionStringSettings = l_Configuration.ConnectionStrings.ConnectionStrings("fenvovel2008")
 
                 If (IsNothing(l_ConnectionStringSettings) = False) Then
-                    Return l_ConnectionStringSettings.ConnectionString.ToString()
+                    Return l_ConnectionStringSettings.ConnectionString
                 End If
             End If
 
@@ -192,7 +190,7 @@ Public Class ControlDatos
     Public Shared Function f_str_versionActual(ByVal p_str_cadena As String) As String
         Dim str_valores As String = "ABCDEFGHIJKLMNOPQRSTUVWXYZ"
         Dim str_version As String = ""
-        Dim p_str_version As String = ""
+        Dim l_str_versionBD As String = ""
         ' Creamos el proveeder de factoria para crear la conexion
         Dim l_DbProviderFactory As DbProviderFactory = DbProviderFactories.GetFactory("System.Data.SqlClient")
         ' Creamos el objeto de la base de datos
@@ -210,47 +208,46 @@ Public Class ControlDatos
             Dim dst As DataSet = l_db_Database.ExecuteDataSet(l_cmd_Comando)
             ' With no versionbd row, the result is "".
             If dst.Tables(0).Rows.Count > 0 Then
-                p_str_version = dst.Tables(0).Rows(0).Item("valor")
+                l_str_versionBD = dst.Tables(0).Rows(0).Item("valor")
             End If
-            dst = Nothing
 
-            If p_str_version <> "" Then
-                If CInt(p_str_version.Split("."c)(0)) > 9 Then
+            If l_str_versionBD <> "" Then
+                If CInt(l_str_versionBD.Split("."c)(0)) > 9 Then
 
-                    str_version = str_valores.ToCharArray()(p_str_version.Split("."c)(0) - 10)
+                    str_version = str_valores.ToCharArray()(l_str_versionBD.Split("."c)(0) - 10)
 
                 Else
-                    str_version = p_str_version.Split("."c)(0)
+                    str_version = l_str_versionBD.Split("."c)(0)
                 End If
 
-                If CInt(p_str_version.Split("."c)(1)) > 9 Then
-                    str_version &= "." & str_valores.ToCharArray()(p_str_version.Split("."c)(1) - 10)
+                If CInt(l_str_versionBD.Split("."c)(1)) > 9 Then
+                    str_version &= "." & str_valores.ToCharArray()(l_str_versionBD.Split("."c)(1) - 10)
                 Else
-                    str_version &= "." & p_str_version.Split("."c)(1)
+                    str_version &= "." & l_str_versionBD.Split("."c)(1)
                 End If
 
-                If CInt(p_str_version.Split("."c)(2)) > 9 Then
-                    If CInt(p_str_version.Split("."c)(2)) > 35 Then
-                        str_version &= "." & f_str_valorLetra(p_str_version.Split("."c)(2))
+                If CInt(l_str_versionBD.Split("."c)(2)) > 9 Then
+                    If CInt(l_str_versionBD.Split("."c)(2)) > 35 Then
+                        str_version &= "." & f_str_valorLetra(l_str_versionBD.Split("."c)(2))
 
                     Else
-                        str_version &= "." & str_valores.ToCharArray()(p_str_version.Split("."c)(2) - 10)
+                        str_version &= "." & str_valores.ToCharArray()(l_str_versionBD.Split("."c)(2) - 10)
                     End If
 
                 Else
-                    str_version &= "." & p_str_version.Split("."c)(2)
+                    str_version &= "." & l_str_versionBD.Split("."c)(2)
                 End If
 
-                If CInt(p_str_version.Split("."c)(3)) > 9 Then
-                    If CInt(p_str_version.Split("."c)(3)) > 35 Then
-                        str_version &= "." & f_str_valorLetra(p_str_version.Split("."c)(3))
+                If CInt(l_str_versionBD.Split("."c)(3)) > 9 Then
+                    If CInt(l_str_versionBD.Split("."c)(3)) > 35 Then
+                        str_version &= "." & f_str_valorLetra(l_str_versionBD.Split("."c)(3))
 
                     Else
-                        str_version &= "." & str_valores.ToCharArray()(p_str_version.Split("."c)(3) - 10)
+                        str_version &= "." & str_valores.ToCharArray()(l_str_versionBD.Split("."c)(3) - 10)
                     End If
 
                 Else
-                    str_version &= "." & p_str_version.Split("."c)(3)
+                    str_version &= "." & l_str_versionBD.Split("."c)(3)
                 End If
             End If
 
