@@ -1,4 +1,4 @@
-''' <summary>Job 4: "Iniciar !" updates the chosen application from the update package folder.</summary>
+''' <summary>"Iniciar !" updates the chosen application from the update package folder.</summary>
 <Collection("Programa")>
 Public Class ActualizacionTests
     Const TERMINADA As String = "Actualización Terminada. Por favor revise el archivo log.txt que se generó."

@@ -1,7 +1,7 @@
 Imports Actualizador_FENVOVEL.fenvovel_datos
 Imports Microsoft.Practices.EnterpriseLibrary.Data
 
-''' <summary>The database jobs of ControlDatos, and fenvovel_datos.conexion (job 5).</summary>
+''' <summary>The database work of ControlDatos, and fenvovel_datos.conexion.</summary>
 <Collection("Programa")>
 Public Class DatosTests
 

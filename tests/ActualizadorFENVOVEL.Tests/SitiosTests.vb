@@ -1,4 +1,4 @@
-''' <summary>Jobs 1-3: the sites, their applications, and an application's pool and database.</summary>
+''' <summary>The sites, their applications, and an application's pool and database.</summary>
 <Collection("Programa")>
 Public Class SitiosTests
 
